@@ -1,0 +1,130 @@
+' A database file in a temp folder, made once for the class: table PERSON holding (1, 'Ann') and
+' (2, 'Bo'), and procedure GET_NAME with an output CHAR(20).
+Public Class TestDatabase
+    Implements IDisposable
+
+    Public ReadOnly ConnectionString As String
+    Private ReadOnly csFolder As String = Directory.CreateTempSubdirectory().FullName
+
+    Public Sub New()
+        ConnectionString = "User=SYSDBA;Database=" & Path.Combine(csFolder, "test.fdb") & ";ServerType=1;ClientLibrary=fbembed;Pooling=false"
+        FbConnection.CreateDatabase(ConnectionString)
+        Using lo_Connection As New FbConnection(ConnectionString)
+            lo_Connection.Open()
+            For Each lsSql As String In {"CREATE TABLE PERSON (ID INTEGER NOT NULL, NAME VARCHAR(40))",
+                                         "CREATE PROCEDURE GET_NAME (PID INTEGER) RETURNS (PNAME CHAR(20)) AS BEGIN SELECT NAME FROM PERSON WHERE ID = :PID INTO :PNAME; END",
+                                         "INSERT INTO PERSON VALUES (@ID, @NAME)"}
+                Using lo_Command As New FbCommand(lsSql, lo_Connection)
+                    If lsSql.StartsWith("INSERT") Then
+                        lo_Command.Parameters.Add("@ID", 1)
+                        lo_Command.Parameters.Add("@NAME", "Ann")
+                        lo_Command.ExecuteNonQuery()
+                        lo_Command.Parameters("@ID").Value = 2
+                        lo_Command.Parameters("@NAME").Value = "Bo"
+                    End If
+                    lo_Command.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(csFolder, True)
+    End Sub
+End Class
+
+
+Public Class FbSqlHelperTests
+    Implements IClassFixture(Of TestDatabase)
+
+    Private ReadOnly cs As String
+    Private ReadOnly co_Helper As New FbSqlHelper
+
+    Public Sub New(ByVal po_Database As TestDatabase)
+        cs = po_Database.ConnectionString
+    End Sub
+
+    Private Shared Function Param(ByVal psName As String, ByVal peType As FbDbType, ByVal peDirection As ParameterDirection, ByVal poValue As Object) As ArrayList
+        Dim lo_Param As New FbSqlHelperParameterStructure
+        lo_Param.PARAMETER_NAME = psName
+        lo_Param.PARAMETER_FBSQLDBTYPE = peType
+        lo_Param.PARAMETER_DIRECTION = peDirection
+        lo_Param.PARAMETER_VALUE = poValue
+        lo_Param.PARAMETER_SIZE = 20
+        Return New ArrayList From {lo_Param}
+    End Function
+
+    <Fact>
+    Public Sub J1_TestDatabaseConnection_ReturnsZero()
+        Assert.Equal(0, co_Helper.Test_DatabaseConnection(cs))
+    End Sub
+
+    <Fact>
+    Public Sub J2_ExecuteDataReader_ReadsRows()
+        Using lo_Reader As FbDataReader = co_Helper.ExecuteDataReader(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", Param("@ID", FbDbType.Integer, ParameterDirection.Input, 2))
+            Assert.True(lo_Reader.Read())
+            Assert.Equal("Bo", lo_Reader.GetString(0))
+            Assert.False(lo_Reader.Read())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J3_ExecuteDataSet_NamesItsTable()
+        Assert.Equal(2, co_Helper.ExecuteDataSet(cs, "SELECT ID, NAME FROM PERSON").Tables("DATA").Rows.Count)
+        Dim lo_Table As DataTable = co_Helper.ExecuteDataSet(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1)).Tables("Table")
+        Assert.Equal("Ann", CStr(lo_Table.Rows(0)("NAME")))
+    End Sub
+
+    <Fact>
+    Public Sub J4_ExecuteXml_WritesRowsAsData()
+        Assert.Equal("<NewDataSet>" & vbLf & "  <DATA>" & vbLf & "    <NAME>Ann</NAME>" & vbLf & "  </DATA>" & vbLf & "</NewDataSet>",
+                     CStr(co_Helper.ExecuteXml(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1))).Replace(vbCr, ""))
+    End Sub
+
+    <Fact>
+    Public Sub J5_ExecuteScalar_ReturnsFirstValue()
+        Assert.Equal(1, co_Helper.ExecuteScalar(cs, "select MIN(ID) from PERSON"))
+    End Sub
+
+    <Fact>
+    Public Sub J6_ExecuteNonQuery_ReturnsRowsAffected()
+        Assert.Equal(2, co_Helper.ExecuteNonQuery(cs, "UPDATE PERSON SET NAME = TRIM(NAME)"))
+    End Sub
+
+    <Fact>
+    Public Sub J7_Replace_SwapsQuotes()
+        Assert.Equal("O""Brien", co_Helper.Replace_QuotesWithDoubleQuotes("O'Brien"))
+        Assert.Equal("O'Brien", co_Helper.Replace_DoubleQuotesWithQuotes("O""Brien"))
+    End Sub
+
+    <Fact>
+    Public Sub CommandType_ProcedureNameOrAtSign()
+        ' No "SELECT ": the text is a procedure name.
+        Assert.Equal("Ann", co_Helper.ExecuteScalar(cs, "GET_NAME", Param("@PID", FbDbType.Integer, ParameterDirection.Input, 1)).ToString.Trim)
+        ' No "SELECT " but an "@": the text is run as it stands.
+        Assert.Equal("Bo", co_Helper.ExecuteScalar(cs, "UPDATE PERSON SET NAME = NAME WHERE ID = @ID RETURNING NAME", Param("@ID", FbDbType.Integer, ParameterDirection.Input, 2)).ToString.Trim)
+    End Sub
+
+    <Fact>
+    Public Sub ExecuteNonQuery_OutputCharComesBackTrimmed()
+        Dim lo_Params As ArrayList = Param("@PID", FbDbType.Integer, ParameterDirection.Input, 2)
+        lo_Params.AddRange(Param("@PNAME", FbDbType.Char, ParameterDirection.Output, Nothing))
+        co_Helper.ExecuteNonQuery(cs, "GET_NAME", lo_Params)
+        Assert.Equal("Bo", CStr(CType(lo_Params(1), FbSqlHelperParameterStructure).PARAMETER_VALUE))
+    End Sub
+
+    <Fact>
+    Public Sub ExecuteDataReader_CloseClosesConnection()
+        Const lsOthers As String = "SELECT COUNT(*) FROM MON$ATTACHMENTS WHERE MON$USER = CURRENT_USER AND MON$ATTACHMENT_ID <> CURRENT_CONNECTION"
+        Dim lo_Reader As FbDataReader = co_Helper.ExecuteDataReader(cs, "SELECT ID FROM PERSON")
+        Assert.Equal(1, co_Helper.ExecuteScalar(cs, lsOthers))
+        lo_Reader.Close()
+        Assert.Equal(0, co_Helper.ExecuteScalar(cs, lsOthers))
+    End Sub
+
+    <Fact>
+    Public Sub Errors_AreThrown()
+        Assert.Throws(Of FbException)(Function() co_Helper.ExecuteDataSet(cs, "SELECT NAME FROM NO_SUCH_TABLE"))
+        Assert.ThrowsAny(Of Exception)(Function() co_Helper.Test_DatabaseConnection(cs.Replace("test.fdb", "missing.fdb")))
+    End Sub
+End Class
