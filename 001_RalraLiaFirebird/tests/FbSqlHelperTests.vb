@@ -12,16 +12,15 @@ Public Class TestDatabase
         Using lo_Connection As New FbConnection(ConnectionString)
             lo_Connection.Open()
             For Each lsSql As String In {"CREATE TABLE PERSON (ID INTEGER NOT NULL, NAME VARCHAR(40))",
-                                         "CREATE PROCEDURE GET_NAME (PID INTEGER) RETURNS (PNAME CHAR(20)) AS BEGIN SELECT NAME FROM PERSON WHERE ID = :PID INTO :PNAME; END",
-                                         "INSERT INTO PERSON VALUES (@ID, @NAME)"}
+                                         "CREATE PROCEDURE GET_NAME (PID INTEGER) RETURNS (PNAME CHAR(20)) AS BEGIN SELECT NAME FROM PERSON WHERE ID = :PID INTO :PNAME; END"}
                 Using lo_Command As New FbCommand(lsSql, lo_Connection)
-                    If lsSql.StartsWith("INSERT") Then
-                        lo_Command.Parameters.Add("@ID", 1)
-                        lo_Command.Parameters.Add("@NAME", "Ann")
-                        lo_Command.ExecuteNonQuery()
-                        lo_Command.Parameters("@ID").Value = 2
-                        lo_Command.Parameters("@NAME").Value = "Bo"
-                    End If
+                    lo_Command.ExecuteNonQuery()
+                End Using
+            Next
+            For Each lo_Row As Object() In {New Object() {1, "Ann"}, New Object() {2, "Bo"}}
+                Using lo_Command As New FbCommand("INSERT INTO PERSON VALUES (@ID, @NAME)", lo_Connection)
+                    lo_Command.Parameters.Add("@ID", lo_Row(0))
+                    lo_Command.Parameters.Add("@NAME", lo_Row(1))
                     lo_Command.ExecuteNonQuery()
                 End Using
             Next

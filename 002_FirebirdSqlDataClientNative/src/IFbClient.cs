@@ -6,8 +6,8 @@ using FirebirdSql.Data.Client.Native.Handle;
 namespace FirebirdSql.Data.Client.Native
 {
 	/// <summary>
-	/// The engine's entry points as the rest of the provider calls them. Each returns the status
-	/// code, and errors come back in the status vector, not as exceptions.
+	/// The engine's entry points as the rest of the provider calls them. Each but isc_vax_integer
+	/// returns the status code, and errors come back in the status vector, not as exceptions.
 	/// </summary>
 	internal interface IFbClient
 	{
