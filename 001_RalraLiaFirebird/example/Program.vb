@@ -16,16 +16,8 @@ Module Program
         Dim lsConnectionString As String = "User=SYSDBA;Database=" & lsPath & ";ServerType=1;ClientLibrary=fbembed"
 
         ' Setup: a new database with a table and a procedure that has an output parameter.
-        FbConnection.CreateDatabase(lsConnectionString, True)
-        Using lo_Connection As New FbConnection(lsConnectionString)
-            lo_Connection.Open()
-            For Each lsSql As String In {"CREATE TABLE PERSON (ID INTEGER NOT NULL, NAME VARCHAR(40))",
-                                         "CREATE PROCEDURE GET_NAME (PID INTEGER) RETURNS (PNAME CHAR(20)) AS BEGIN SELECT NAME FROM PERSON WHERE ID = :PID INTO :PNAME; END"}
-                Using lo_Command As New FbCommand(lsSql, lo_Connection)
-                    lo_Command.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
+        File.Delete(lsPath)
+        ExampleDatabase.Create(lsConnectionString)
         Console.WriteLine("database: " & lsPath)
 
         Dim lo_Helper As New FbSqlHelper

@@ -1,5 +1,5 @@
-' A database file in a temp folder, made once for the class: table PERSON holding (1, 'Ann') and
-' (2, 'Bo'), and procedure GET_NAME with an output CHAR(20).
+' The example's database in a temp folder, made once for the class, with (1, 'Ann') and (2, 'Bo')
+' in table PERSON.
 Public Class TestDatabase
     Implements IDisposable
 
@@ -8,15 +8,9 @@ Public Class TestDatabase
 
     Public Sub New()
         ConnectionString = "User=SYSDBA;Database=" & Path.Combine(csFolder, "test.fdb") & ";ServerType=1;ClientLibrary=fbembed;Pooling=false"
-        FbConnection.CreateDatabase(ConnectionString)
+        ExampleDatabase.Create(ConnectionString)
         Using lo_Connection As New FbConnection(ConnectionString)
             lo_Connection.Open()
-            For Each lsSql As String In {"CREATE TABLE PERSON (ID INTEGER NOT NULL, NAME VARCHAR(40))",
-                                         "CREATE PROCEDURE GET_NAME (PID INTEGER) RETURNS (PNAME CHAR(20)) AS BEGIN SELECT NAME FROM PERSON WHERE ID = :PID INTO :PNAME; END"}
-                Using lo_Command As New FbCommand(lsSql, lo_Connection)
-                    lo_Command.ExecuteNonQuery()
-                End Using
-            Next
             For Each lo_Row As Object() In {New Object() {1, "Ann"}, New Object() {2, "Bo"}}
                 Using lo_Command As New FbCommand("INSERT INTO PERSON VALUES (@ID, @NAME)", lo_Connection)
                     lo_Command.Parameters.Add("@ID", lo_Row(0))
