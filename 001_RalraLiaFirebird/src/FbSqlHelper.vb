@@ -27,8 +27,8 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             'STÄNGER databasanslutningen
-            lo_DBConnection.Close()
-            lo_DBConnection.Dispose()
+            lo_DBConnection?.Close()
+            lo_DBConnection?.Dispose()
         End Try
 
         Return 0
@@ -65,8 +65,10 @@ Public Class FbSqlHelper
             Return lo_DataReader
 
         Catch loEx As FbException
+            lo_FbSqlConnection?.Dispose()
             Throw loEx
         Catch loEx As Exception
+            lo_FbSqlConnection?.Dispose()
             Throw loEx
         End Try
     End Function
@@ -108,11 +110,11 @@ Public Class FbSqlHelper
                     lo_FbSqlParameter.ParameterName = lo_FbSqlHelperParameterStructure.PARAMETER_NAME
                     lo_FbSqlParameter.FbDbType = lo_FbSqlHelperParameterStructure.PARAMETER_FBSQLDBTYPE
                     lo_FbSqlParameter.Direction = lo_FbSqlHelperParameterStructure.PARAMETER_DIRECTION
-                    ' Only Input parameters get a value. Output parameters get only a size.
-                    ' InputOutput and ReturnValue parameters match neither case and are added with
-                    ' just a name, type and direction.
+                    ' Input and InputOutput parameters get a value and a size. Output parameters get
+                    ' only a size. ReturnValue parameters match neither case and are added with just a
+                    ' name, type and direction.
                     Select Case lo_FbSqlParameter.Direction
-                        Case ParameterDirection.Input
+                        Case ParameterDirection.Input, ParameterDirection.InputOutput
                             lo_FbSqlParameter.Value = lo_FbSqlHelperParameterStructure.PARAMETER_VALUE
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                         Case ParameterDirection.Output
@@ -131,8 +133,10 @@ Public Class FbSqlHelper
             Return lo_DataReader
 
         Catch loEx As FbException
+            lo_FbSqlConnection?.Dispose()
             Throw loEx
         Catch loEx As Exception
+            lo_FbSqlConnection?.Dispose()
             Throw loEx
         End Try
 
@@ -178,11 +182,11 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             ' The command is disposed before its connection is closed.
-            lo_FbSqlCommand.Dispose()
+            lo_FbSqlCommand?.Dispose()
 
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
     End Function
     'executes a query with parameters
@@ -220,13 +224,14 @@ Public Class FbSqlHelper
                     lo_FbSqlParameter.FbDbType = lo_FbSqlHelperParameterStructure.PARAMETER_FBSQLDBTYPE
                     lo_FbSqlParameter.Direction = lo_FbSqlHelperParameterStructure.PARAMETER_DIRECTION
                     Select Case lo_FbSqlParameter.Direction
-                        Case ParameterDirection.Input
+                        Case ParameterDirection.Input, ParameterDirection.InputOutput
                             lo_FbSqlParameter.Value = lo_FbSqlHelperParameterStructure.PARAMETER_VALUE
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                         Case ParameterDirection.Output
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                     End Select
                     lo_FbSqlCommand.Parameters.Add(lo_FbSqlParameter)
+                    lo_parameterStructuresNEW.Add(lo_FbSqlHelperParameterStructure)
                 Next
             End If
 
@@ -245,13 +250,12 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
 
-        ' The caller's variable is replaced by a new empty list, because nothing is ever added to
-        ' lo_parameterStructuresNEW in this method. After the call, the caller's list can no
-        ' longer be reached through this argument.
+        ' The caller's variable now points to the rebuilt list. It holds the same structures, in
+        ' the same order.
         poParameterStructures = lo_parameterStructuresNEW
 
         Return lo_DataSet
@@ -297,8 +301,8 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
 
 
@@ -339,13 +343,14 @@ Public Class FbSqlHelper
                     lo_FbSqlParameter.FbDbType = lo_FbSqlHelperParameterStructure.PARAMETER_FBSQLDBTYPE
                     lo_FbSqlParameter.Direction = lo_FbSqlHelperParameterStructure.PARAMETER_DIRECTION
                     Select Case lo_FbSqlParameter.Direction
-                        Case ParameterDirection.Input
+                        Case ParameterDirection.Input, ParameterDirection.InputOutput
                             lo_FbSqlParameter.Value = lo_FbSqlHelperParameterStructure.PARAMETER_VALUE
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                         Case ParameterDirection.Output
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                     End Select
                     lo_FbSqlCommand.Parameters.Add(lo_FbSqlParameter)
+                    lo_parameterStructuresNEW.Add(lo_FbSqlHelperParameterStructure)
                 Next
             End If
 
@@ -364,12 +369,12 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
 
-        ' The caller's variable is replaced by a new empty list, because nothing is ever added to
-        ' lo_parameterStructuresNEW in this method.
+        ' The caller's variable now points to the rebuilt list. It holds the same structures, in
+        ' the same order.
         poParameterStructures = lo_parameterStructuresNEW
 
         Return loReturn
@@ -408,11 +413,11 @@ Public Class FbSqlHelper
         Catch loEx As Exception
             Throw loEx
         Finally
-            lo_FbSqlCommand.Dispose()
+            lo_FbSqlCommand?.Dispose()
 
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
 
         Return loReturn
@@ -451,13 +456,14 @@ Public Class FbSqlHelper
                     lo_FbSqlParameter.FbDbType = lo_FbSqlHelperParameterStructure.PARAMETER_FBSQLDBTYPE
                     lo_FbSqlParameter.Direction = lo_FbSqlHelperParameterStructure.PARAMETER_DIRECTION
                     Select Case lo_FbSqlParameter.Direction
-                        Case ParameterDirection.Input
+                        Case ParameterDirection.Input, ParameterDirection.InputOutput
                             lo_FbSqlParameter.Value = lo_FbSqlHelperParameterStructure.PARAMETER_VALUE
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                         Case ParameterDirection.Output
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                     End Select
                     lo_FbSqlCommand.Parameters.Add(lo_FbSqlParameter)
+                    lo_parameterStructuresNEW.Add(lo_FbSqlHelperParameterStructure)
                 Next
             End If
 
@@ -471,16 +477,16 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             'DISPOSES THE COMMAND OBJEKT
-            lo_FbSqlCommand.Dispose()
+            lo_FbSqlCommand?.Dispose()
 
 
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
 
-        ' The caller's variable is replaced by a new empty list, because nothing is ever added to
-        ' lo_parameterStructuresNEW in this method.
+        ' The caller's variable now points to the rebuilt list. It holds the same structures, in
+        ' the same order.
         poParameterStructures = lo_parameterStructuresNEW
 
         Return loReturn
@@ -519,11 +525,11 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             'DISPOSES THE COMMAND OBJEKT
-            lo_FbSqlCommand.Dispose()
+            lo_FbSqlCommand?.Dispose()
 
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
 
         Return liReturn
@@ -570,7 +576,7 @@ Public Class FbSqlHelper
                     lo_FbSqlParameter.FbDbType = lo_FbSqlHelperParameterStructure.PARAMETER_FBSQLDBTYPE
                     lo_FbSqlParameter.Direction = lo_FbSqlHelperParameterStructure.PARAMETER_DIRECTION
                     Select Case lo_FbSqlParameter.Direction
-                        Case ParameterDirection.Input
+                        Case ParameterDirection.Input, ParameterDirection.InputOutput
                             lo_FbSqlParameter.Value = lo_FbSqlHelperParameterStructure.PARAMETER_VALUE
                             lo_FbSqlParameter.Size = lo_FbSqlHelperParameterStructure.PARAMETER_SIZE
                         Case ParameterDirection.Output
@@ -620,11 +626,11 @@ Public Class FbSqlHelper
             Throw loEx
         Finally
             'DISPOSES THE COMMAND OBJEKT
-            lo_FbSqlCommand.Dispose()
+            lo_FbSqlCommand?.Dispose()
 
             'STÄNGER databasanslutningen
-            lo_FbSqlConnection.Close()
-            lo_FbSqlConnection.Dispose()
+            lo_FbSqlConnection?.Close()
+            lo_FbSqlConnection?.Dispose()
         End Try
 
         ' The caller's variable now points to the rebuilt list. It holds the same structure

@@ -64,19 +64,27 @@ Public Class FbSqlHelperTests
     <Fact>
     Public Sub J3_ExecuteDataSet_NamesItsTable()
         Assert.Equal(2, co_Helper.ExecuteDataSet(cs, "SELECT ID, NAME FROM PERSON").Tables("DATA").Rows.Count)
-        Dim lo_Table As DataTable = co_Helper.ExecuteDataSet(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1)).Tables("Table")
+        Dim lo_Params As ArrayList = Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1)
+        Dim lo_Table As DataTable = co_Helper.ExecuteDataSet(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_Params).Tables("Table")
         Assert.Equal("Ann", CStr(lo_Table.Rows(0)("NAME")))
+        ' The caller's parameters are still there to use again.
+        Assert.Equal(1, lo_Params.Count)
     End Sub
 
     <Fact>
     Public Sub J4_ExecuteXml_WritesRowsAsData()
+        Dim lo_Params As ArrayList = Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1)
         Assert.Equal("<NewDataSet>" & vbLf & "  <DATA>" & vbLf & "    <NAME>Ann</NAME>" & vbLf & "  </DATA>" & vbLf & "</NewDataSet>",
-                     CStr(co_Helper.ExecuteXml(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1))).Replace(vbCr, ""))
+                     CStr(co_Helper.ExecuteXml(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_Params)).Replace(vbCr, ""))
+        Assert.Equal(1, lo_Params.Count)
     End Sub
 
     <Fact>
     Public Sub J5_ExecuteScalar_ReturnsFirstValue()
         Assert.Equal(1, co_Helper.ExecuteScalar(cs, "select MIN(ID) from PERSON"))
+        Dim lo_Params As ArrayList = Param("@ID", FbDbType.Integer, ParameterDirection.Input, 2)
+        Assert.Equal("Bo", CStr(co_Helper.ExecuteScalar(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_Params)))
+        Assert.Equal(1, lo_Params.Count)
     End Sub
 
     <Fact>
@@ -99,11 +107,15 @@ Public Class FbSqlHelperTests
     End Sub
 
     <Fact>
-    Public Sub ExecuteNonQuery_OutputCharComesBackTrimmed()
+    Public Sub ExecuteNonQuery_OutputsComeBackTrimmed()
         Dim lo_Params As ArrayList = Param("@PID", FbDbType.Integer, ParameterDirection.Input, 2)
         lo_Params.AddRange(Param("@PNAME", FbDbType.Char, ParameterDirection.Output, Nothing))
         co_Helper.ExecuteNonQuery(cs, "GET_NAME", lo_Params)
         Assert.Equal("Bo", CStr(CType(lo_Params(1), FbSqlHelperParameterStructure).PARAMETER_VALUE))
+        ' An InputOutput parameter's value goes in, and the returned value comes back in its place.
+        lo_Params = Param("@ID", FbDbType.Integer, ParameterDirection.InputOutput, 2)
+        co_Helper.ExecuteNonQuery(cs, "UPDATE PERSON SET NAME = NAME WHERE ID = @ID RETURNING NAME", lo_Params)
+        Assert.Equal("Bo", CStr(CType(lo_Params(0), FbSqlHelperParameterStructure).PARAMETER_VALUE))
     End Sub
 
     <Fact>
@@ -118,6 +130,8 @@ Public Class FbSqlHelperTests
     <Fact>
     Public Sub Errors_AreThrown()
         Assert.Throws(Of FbException)(Function() co_Helper.ExecuteDataSet(cs, "SELECT NAME FROM NO_SUCH_TABLE"))
-        Assert.ThrowsAny(Of Exception)(Function() co_Helper.Test_DatabaseConnection(cs.Replace("test.fdb", "missing.fdb")))
+        ' A database that cannot be opened gives the engine's error.
+        Assert.Throws(Of FbException)(Function() co_Helper.Test_DatabaseConnection(cs.Replace("test.fdb", "missing.fdb")))
+        Assert.Throws(Of FbException)(Function() co_Helper.ExecuteScalar(cs.Replace("test.fdb", "missing.fdb"), "SELECT 1 FROM RDB$DATABASE"))
     End Sub
 End Class
