@@ -78,7 +78,6 @@ Public Class FbSqlHelper
                                  ByVal psQuery As String, _
                                  ByRef poParameterStructures As ArrayList) As FbDataReader
 
-        Dim lo_DataSet As DataSet = Nothing
         Dim lo_DataReader As FbDataReader
         Dim lo_FbSqlConnection As FbConnection = Nothing
 
@@ -430,11 +429,9 @@ Public Class FbSqlHelper
         Dim lo_parameterStructuresNEW As New ArrayList
         Dim loReturn As Object = ""
 
-        Dim lo_DataSet As DataSet = Nothing
         Dim lo_FbSqlConnection As FbConnection = Nothing
         Dim lo_FbSqlParameter As FbParameter
         Dim lo_FbSqlCommand As FbCommand = Nothing
-        Dim lo_FbSqlDataAdapter As FbDataAdapter = Nothing
 
         Try
             lo_FbSqlConnection = Get_DBConnection(psConnectionString)
