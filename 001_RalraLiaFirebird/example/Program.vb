@@ -21,44 +21,44 @@ Module Program
         Console.WriteLine("database: " & lsPath)
 
         Dim lo_Helper As New FbSqlHelper
-        Console.WriteLine("J1 Test_DatabaseConnection: " & lo_Helper.Test_DatabaseConnection(lsConnectionString))
+        Console.WriteLine("Test_DatabaseConnection: " & lo_Helper.Test_DatabaseConnection(lsConnectionString))
 
         For Each lo_Row As Object() In {New Object() {1, "Ann"}, New Object() {2, "Bo O'Brien"}}
             Dim lo_Insert As New ArrayList From {Param("@ID", FbDbType.Integer, ParameterDirection.Input, lo_Row(0), 0),
                                                  Param("@NAME", FbDbType.VarChar, ParameterDirection.Input, lo_Row(1), 40)}
-            Console.WriteLine("J6 ExecuteNonQuery insert with parameters: " & lo_Helper.ExecuteNonQuery(lsConnectionString, "INSERT INTO PERSON (ID, NAME) VALUES (@ID, @NAME)", lo_Insert) & " row")
+            Console.WriteLine("ExecuteNonQuery insert with parameters: " & lo_Helper.ExecuteNonQuery(lsConnectionString, "INSERT INTO PERSON (ID, NAME) VALUES (@ID, @NAME)", lo_Insert) & " row")
         Next
-        Console.WriteLine("J6 ExecuteNonQuery update: " & lo_Helper.ExecuteNonQuery(lsConnectionString, "UPDATE PERSON SET NAME = UPPER(NAME)") & " rows")
+        Console.WriteLine("ExecuteNonQuery update: " & lo_Helper.ExecuteNonQuery(lsConnectionString, "UPDATE PERSON SET NAME = UPPER(NAME)") & " rows")
         Dim lo_Output As New ArrayList From {Param("@PID", FbDbType.Integer, ParameterDirection.Input, 2, 0),
                                              Param("@PNAME", FbDbType.Char, ParameterDirection.Output, Nothing, 20)}
         lo_Helper.ExecuteNonQuery(lsConnectionString, "GET_NAME", lo_Output)
-        Console.WriteLine("J6 ExecuteNonQuery procedure GET_NAME, output PNAME: [" & CType(lo_Output(1), FbSqlHelperParameterStructure).PARAMETER_VALUE & "]")
+        Console.WriteLine("ExecuteNonQuery procedure GET_NAME, output PNAME: [" & CType(lo_Output(1), FbSqlHelperParameterStructure).PARAMETER_VALUE & "]")
 
         Dim lo_ById As New ArrayList From {Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1, 0)}
         Dim lo_Reader As FbDataReader = lo_Helper.ExecuteDataReader(lsConnectionString, "SELECT ID, NAME FROM PERSON ORDER BY ID")
         While lo_Reader.Read()
-            Console.WriteLine("J2 ExecuteDataReader: " & lo_Reader.GetInt32(0) & " " & lo_Reader.GetString(1))
+            Console.WriteLine("ExecuteDataReader: " & lo_Reader.GetInt32(0) & " " & lo_Reader.GetString(1))
         End While
         lo_Reader.Close()
         lo_Reader = lo_Helper.ExecuteDataReader(lsConnectionString, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_ById)
         lo_Reader.Read()
-        Console.WriteLine("J2 ExecuteDataReader with parameters: " & lo_Reader.GetString(0))
+        Console.WriteLine("ExecuteDataReader with parameters: " & lo_Reader.GetString(0))
         lo_Reader.Close()
 
-        Console.WriteLine("J3 ExecuteDataSet: " & lo_Helper.ExecuteDataSet(lsConnectionString, "SELECT ID, NAME FROM PERSON").Tables("DATA").Rows.Count & " rows in DATA")
+        Console.WriteLine("ExecuteDataSet: " & lo_Helper.ExecuteDataSet(lsConnectionString, "SELECT ID, NAME FROM PERSON").Tables("DATA").Rows.Count & " rows in DATA")
         lo_ById = New ArrayList From {Param("@ID", FbDbType.Integer, ParameterDirection.Input, 2, 0)}
-        Console.WriteLine("J3 ExecuteDataSet with parameters: " & lo_Helper.ExecuteDataSet(lsConnectionString, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_ById).Tables("Table").Rows(0)(0))
+        Console.WriteLine("ExecuteDataSet with parameters: " & lo_Helper.ExecuteDataSet(lsConnectionString, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_ById).Tables("Table").Rows(0)(0))
 
-        Console.WriteLine("J4 ExecuteXml: " & lo_Helper.ExecuteXml(lsConnectionString, "SELECT ID, NAME FROM PERSON ORDER BY ID"))
+        Console.WriteLine("ExecuteXml: " & lo_Helper.ExecuteXml(lsConnectionString, "SELECT ID, NAME FROM PERSON ORDER BY ID"))
         lo_ById = New ArrayList From {Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1, 0)}
-        Console.WriteLine("J4 ExecuteXml with parameters: " & lo_Helper.ExecuteXml(lsConnectionString, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_ById))
+        Console.WriteLine("ExecuteXml with parameters: " & lo_Helper.ExecuteXml(lsConnectionString, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_ById))
 
-        Console.WriteLine("J5 ExecuteScalar: " & lo_Helper.ExecuteScalar(lsConnectionString, "SELECT COUNT(*) FROM PERSON"))
+        Console.WriteLine("ExecuteScalar: " & lo_Helper.ExecuteScalar(lsConnectionString, "SELECT COUNT(*) FROM PERSON"))
         lo_ById = New ArrayList From {Param("@ID", FbDbType.Integer, ParameterDirection.Input, 2, 0)}
-        Console.WriteLine("J5 ExecuteScalar with parameters: " & lo_Helper.ExecuteScalar(lsConnectionString, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_ById))
+        Console.WriteLine("ExecuteScalar with parameters: " & lo_Helper.ExecuteScalar(lsConnectionString, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_ById))
 
         Dim lsSwapped As String = lo_Helper.Replace_QuotesWithDoubleQuotes("O'Brien")
-        Console.WriteLine("J7 Replace_QuotesWithDoubleQuotes: " & lsSwapped & ", back: " & lo_Helper.Replace_DoubleQuotesWithQuotes(lsSwapped))
+        Console.WriteLine("Replace_QuotesWithDoubleQuotes: " & lsSwapped & ", back: " & lo_Helper.Replace_DoubleQuotesWithQuotes(lsSwapped))
 
         ' A harmless mistake: a table name that does not exist.
         Try

@@ -48,12 +48,12 @@ Public Class FbSqlHelperTests
     End Function
 
     <Fact>
-    Public Sub J1_TestDatabaseConnection_ReturnsZero()
+    Public Sub TestDatabaseConnection_ReturnsZero()
         Assert.Equal(0, co_Helper.Test_DatabaseConnection(cs))
     End Sub
 
     <Fact>
-    Public Sub J2_ExecuteDataReader_ReadsRows()
+    Public Sub ExecuteDataReader_ReadsRows()
         Using lo_Reader As FbDataReader = co_Helper.ExecuteDataReader(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", Param("@ID", FbDbType.Integer, ParameterDirection.Input, 2))
             Assert.True(lo_Reader.Read())
             Assert.Equal("Bo", lo_Reader.GetString(0))
@@ -62,7 +62,7 @@ Public Class FbSqlHelperTests
     End Sub
 
     <Fact>
-    Public Sub J3_ExecuteDataSet_NamesItsTable()
+    Public Sub ExecuteDataSet_NamesItsTable()
         Assert.Equal(2, co_Helper.ExecuteDataSet(cs, "SELECT ID, NAME FROM PERSON").Tables("DATA").Rows.Count)
         Dim lo_Params As ArrayList = Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1)
         Dim lo_Table As DataTable = co_Helper.ExecuteDataSet(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_Params).Tables("Table")
@@ -72,7 +72,7 @@ Public Class FbSqlHelperTests
     End Sub
 
     <Fact>
-    Public Sub J4_ExecuteXml_WritesRowsAsData()
+    Public Sub ExecuteXml_WritesRowsAsData()
         Dim lo_Params As ArrayList = Param("@ID", FbDbType.Integer, ParameterDirection.Input, 1)
         Assert.Equal("<NewDataSet>" & vbLf & "  <DATA>" & vbLf & "    <NAME>Ann</NAME>" & vbLf & "  </DATA>" & vbLf & "</NewDataSet>",
                      CStr(co_Helper.ExecuteXml(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_Params)).Replace(vbCr, ""))
@@ -80,7 +80,7 @@ Public Class FbSqlHelperTests
     End Sub
 
     <Fact>
-    Public Sub J5_ExecuteScalar_ReturnsFirstValue()
+    Public Sub ExecuteScalar_ReturnsFirstValue()
         Assert.Equal(1, co_Helper.ExecuteScalar(cs, "select MIN(ID) from PERSON"))
         Dim lo_Params As ArrayList = Param("@ID", FbDbType.Integer, ParameterDirection.Input, 2)
         Assert.Equal("Bo", CStr(co_Helper.ExecuteScalar(cs, "SELECT NAME FROM PERSON WHERE ID = @ID", lo_Params)))
@@ -88,12 +88,12 @@ Public Class FbSqlHelperTests
     End Sub
 
     <Fact>
-    Public Sub J6_ExecuteNonQuery_ReturnsRowsAffected()
+    Public Sub ExecuteNonQuery_ReturnsRowsAffected()
         Assert.Equal(2, co_Helper.ExecuteNonQuery(cs, "UPDATE PERSON SET NAME = TRIM(NAME)"))
     End Sub
 
     <Fact>
-    Public Sub J7_Replace_SwapsQuotes()
+    Public Sub Replace_SwapsQuotes()
         Assert.Equal("O""Brien", co_Helper.Replace_QuotesWithDoubleQuotes("O'Brien"))
         Assert.Equal("O'Brien", co_Helper.Replace_DoubleQuotesWithQuotes("O""Brien"))
     End Sub

@@ -20,7 +20,7 @@ namespace FirebirdSqlDataClientNative.Example
 			IFbClient client = new FbEmbedClient();
 			IntPtr[] status = Native.Status();
 
-			// N1: create the database and read its page size.
+			// Create the database and read its page size.
 			byte[] name = Native.Bytes(path);
 			DatabaseHandle db = new DatabaseHandle();
 			client.isc_create_database(status, (short)name.Length, name, ref db, (short)Native.Dpb.Length, Native.Dpb, 0);
@@ -28,9 +28,9 @@ namespace FirebirdSqlDataClientNative.Example
 			byte[] info = new byte[16];
 			client.isc_database_info(status, ref db, 2, new byte[] { 14, 1 }, (short)info.Length, info);
 			Native.Check(status, "database info");
-			Console.WriteLine($"N1 created {path}, page size {Native.InfoValue(client, info, 1)}");
+			Console.WriteLine($"Created {path}, page size {Native.InfoValue(client, info, 1)}");
 
-			// N2 and N3: a table, two rows, and the rows read back with fetch.
+			// A table, two rows, and the rows read back with fetch.
 			TransactionHandle tr = Native.Start(client, status, db);
 			Native.Check(status, "start transaction");
 			Native.Execute(client, status, db, tr, "CREATE TABLE PERSON (ID INTEGER, NAME VARCHAR(20), SCORES INTEGER[3])");
@@ -38,9 +38,9 @@ namespace FirebirdSqlDataClientNative.Example
 			Native.Check(status, "commit retaining");
 			Native.Execute(client, status, db, tr, "INSERT INTO PERSON (ID, NAME) VALUES (?, ?)", 1, "Ann");
 			Native.Execute(client, status, db, tr, "INSERT INTO PERSON (ID, NAME) VALUES (?, ?)", 2, "Bo");
-			Console.WriteLine("N2 transaction started, table created and committed retaining, two rows inserted");
+			Console.WriteLine("Transaction started, table created and committed retaining, two rows inserted");
 
-			// N5: Ann's scores written as an array slice, stored in her row, read back below.
+			// Ann's scores written as an array slice, stored in her row, read back below.
 			IntPtr desc = Native.IntegerArrayDesc("PERSON", "SCORES", 3);
 			byte[] scores = new byte[12];
 			Buffer.BlockCopy(new[] { 10, 20, 30 }, 0, scores, 0, scores.Length);
@@ -61,20 +61,20 @@ namespace FirebirdSqlDataClientNative.Example
 				Native.Check(status, "select");
 				while ((long)client.isc_dsql_fetch(status, ref stmt, 1, output.Pointer) == 0)
 				{
-					Console.WriteLine($"N3 fetched {output[0]} {output[1]}");
+					Console.WriteLine($"Fetched {output[0]} {output[1]}");
 					if (output[2] is long id)
 					{
 						byte[] slice = new byte[12];
 						client.isc_array_get_slice(status, ref db, ref tr, ref id, desc, slice, ref sliceLength);
 						Native.Check(status, "get slice");
-						Console.WriteLine($"N5 scores of {output[0]} read back: {string.Join(" ", MemoryMarshal.Cast<byte, int>(slice).ToArray())}");
+						Console.WriteLine($"Scores of {output[0]} read back: {string.Join(" ", MemoryMarshal.Cast<byte, int>(slice).ToArray())}");
 					}
 				}
 			}
 			client.isc_dsql_free_statement(status, ref stmt, 2);
 			Marshal.FreeHGlobal(desc);
 
-			// N4: a blob written, then read back by its id.
+			// A blob written, then read back by its id.
 			BlobHandle blob = new BlobHandle();
 			long blobId = 0;
 			byte[] text = Native.Bytes("a blob's bytes");
@@ -88,11 +88,11 @@ namespace FirebirdSqlDataClientNative.Example
 			client.isc_get_segment(status, ref blob, ref read, (short)segment.Length, segment);
 			client.isc_close_blob(status, ref blob);
 			Native.Check(status, "read blob");
-			Console.WriteLine($"N4 blob read back: {System.Text.Encoding.UTF8.GetString(segment, 0, read)}");
+			Console.WriteLine($"Blob read back: {System.Text.Encoding.UTF8.GetString(segment, 0, read)}");
 			client.isc_commit_transaction(status, ref tr);
 			Native.Check(status, "commit");
 
-			// N6: the service manager's server version.
+			// The service manager's server version.
 			int svc = 0, reserved = 0;
 			client.isc_service_attach(status, 11, "service_mgr", ref svc, (short)Native.Spb.Length, Native.Spb);
 			Native.Check(status, "service attach");
@@ -100,20 +100,20 @@ namespace FirebirdSqlDataClientNative.Example
 			client.isc_service_query(status, ref svc, ref reserved, 0, null, 1, new byte[] { 55 }, (short)answer.Length, answer);
 			client.isc_service_detach(status, ref svc);
 			Native.Check(status, "service query");
-			Console.WriteLine($"N6 server version: {System.Text.Encoding.UTF8.GetString(answer, 3, answer[1] | answer[2] << 8)}");
+			Console.WriteLine($"Server version: {System.Text.Encoding.UTF8.GetString(answer, 3, answer[1] | answer[2] << 8)}");
 
-			// N7: cancelling enabled; a raise with no statement running finds nothing to cancel.
+			// Cancelling enabled; a raise with no statement running finds nothing to cancel.
 			client.fb_cancel_operation(status, ref db, 2);
 			Native.Check(status, "cancel enable");
 			client.fb_cancel_operation(status, ref db, 3);
-			Console.WriteLine($"N7 cancelling enabled; a raise with nothing running answers {status[1]} (isc_nothing_to_cancel)");
+			Console.WriteLine($"Cancelling enabled; a raise with nothing running answers {status[1]} (isc_nothing_to_cancel)");
 
-			// N1 again: detach, attach and drop.
+			// Detach, attach and drop.
 			client.isc_detach_database(status, ref db);
 			client.isc_attach_database(status, (short)name.Length, name, ref db, (short)Native.Dpb.Length, Native.Dpb);
 			client.isc_drop_database(status, ref db);
 			Native.Check(status, "drop database");
-			Console.WriteLine($"N1 detached, attached again and dropped; file left: {File.Exists(path)}");
+			Console.WriteLine($"Detached, attached again and dropped; file left: {File.Exists(path)}");
 
 			// A harmless mistake: attaching a file that is not there.
 			byte[] missing = Native.Bytes(path + ".missing");

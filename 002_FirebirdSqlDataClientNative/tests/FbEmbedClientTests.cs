@@ -64,7 +64,7 @@ namespace FirebirdSqlDataClientNative.Tests
 		}
 
 		[Fact]
-		public void N1_Databases_PageSizeDetachAttachDrop()
+		public void Databases_PageSizeDetachAttachDrop()
 		{
 			byte[] info = new byte[16];
 			client.isc_database_info(status, ref db, 2, new byte[] { 14, 1 }, (short)info.Length, info);
@@ -82,7 +82,7 @@ namespace FirebirdSqlDataClientNative.Tests
 		}
 
 		[Fact]
-		public void N2_Transactions_CommitAndRollback()
+		public void Transactions_CommitAndRollback()
 		{
 			TransactionHandle tr = StartWithTable("ID INTEGER");
 			Native.Execute(client, status, db, tr, "INSERT INTO T VALUES (?)", 1);
@@ -104,7 +104,7 @@ namespace FirebirdSqlDataClientNative.Tests
 		}
 
 		[Fact]
-		public void N3_Statements_PrepareDescribeExecuteFetch()
+		public void Statements_PrepareDescribeExecuteFetch()
 		{
 			TransactionHandle tr = StartWithTable("ID INTEGER, NAME VARCHAR(20)");
 			Native.Execute(client, status, db, tr, "INSERT INTO T VALUES (?, ?)", 1, "Ann");
@@ -139,7 +139,7 @@ namespace FirebirdSqlDataClientNative.Tests
 		}
 
 		[Fact]
-		public void N4_Blobs_WrittenReadBackAndCancelled()
+		public void Blobs_WrittenReadBackAndCancelled()
 		{
 			TransactionHandle tr = Native.Start(client, status, db);
 			BlobHandle blob = new BlobHandle();
@@ -179,7 +179,7 @@ namespace FirebirdSqlDataClientNative.Tests
 		}
 
 		[Fact]
-		public void N5_Arrays_SliceWrittenAndReadBack()
+		public void Arrays_SliceWrittenAndReadBack()
 		{
 			TransactionHandle tr = StartWithTable("ID INTEGER, A INTEGER[3]");
 			Native.Execute(client, status, db, tr, "INSERT INTO T (ID) VALUES (?)", 1);
@@ -201,7 +201,7 @@ namespace FirebirdSqlDataClientNative.Tests
 		}
 
 		[Fact]
-		public void N6_Services_VersionAndStatistics()
+		public void Services_VersionAndStatistics()
 		{
 			int svc = 0, reserved = 0;
 			client.isc_service_attach(status, 11, "service_mgr", ref svc, (short)Native.Spb.Length, Native.Spb);
@@ -226,7 +226,7 @@ namespace FirebirdSqlDataClientNative.Tests
 		}
 
 		[Fact]
-		public async Task N7_Cancel_StopsARunningStatement()
+		public async Task Cancel_StopsARunningStatement()
 		{
 			TransactionHandle tr = Native.Start(client, status, db);
 			client.fb_cancel_operation(status, ref db, 2);
